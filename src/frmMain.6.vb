@@ -1,0 +1,336 @@
+Option Strict Off
+Option Explicit On
+
+Imports System
+Imports System.IO
+Imports System.Windows.Forms
+Imports System.Runtime.InteropServices
+
+Partial Public Class frmMain
+    Inherits System.Windows.Forms.Form
+
+    ''Windowsメッセージ定数
+
+    ''記録キー定数
+
+    ''------- フィールド -------
+
+    ''排他処理オブジェクト
+
+    ''記録対象IEオブジェクト管理クラスオブジェクト
+    ''記録用コレクション
+    ''記録用コレクション内ページ数
+    ''Web操作シーケンス記録時刻（msec精度）
+    ''操作シーケンス内ナビゲートフラグ１
+    ''操作シーケンス内ナビゲートフラグ２
+
+    ''ナビゲートフラグ
+    ''ナビゲート起動元マウスクリック時刻（msec精度）
+    ''ナビゲート起動元キー押下時刻（msec精度）
+
+    ''ナビゲート起因による変更フラグ群
+
+    ''-------------------------------------------------------
+    ' 機能: マクロコマンド記録用オブジェクトイベントハンドラ関数群
+    ''-------------------------------------------------------
+
+    '' BeforeNavigate2時にイベント発生（フレームまたはフレームセットへのナビゲート前）
+    Public Sub RecdIeOleEvt_BeforeNavigate2(ByVal pDisp As Object, ByRef URL As Object, ByRef Flags As Object, ByRef TargetFrameName As Object, ByRef PostData As Object, ByRef Headers As Object, ByRef Cancel As Boolean)
+      Dim strCls, strFnc As String
+      Dim objStack As New System.Diagnostics.StackTrace(False)
+      strCls = objStack.GetFrame(0).GetMethod.ReflectedType.FullName
+      strFnc = objStack.GetFrame(0).GetMethod.Name
+      Try
+        '新シーケンス処理のため時刻記録
+        RecdBeforTic = CLng(Now.Ticks / 10000)
+
+        '一定時間経過後のクリック時刻、キー押下時刻を強制初期化処理
+        If (Now.Ticks / 10000) - NaviClk > 1000 Then
+          NaviClk = 0
+        End If
+        If (Now.Ticks / 10000) - NaviKey > 1000 Then
+          NaviKey = 0
+        End If
+
+        '現在のクリック状態、Enterキー押下状態を確認し時刻記録
+        If GetAsyncKeyState(Keys.LButton) <> 0 Then
+          NaviClk = CLng(Now.Ticks / 10000)
+        End If
+        If GetAsyncKeyState(Keys.Enter) <> 0 Then
+          NaviKey = CLng(Now.Ticks / 10000)
+        End If
+
+        '操作シーケンス内で別のページ移動等経過済ならば終了処理を行う
+        ''別のユーザー操作起因（クリック or Enterキー押下）に起因するページ移動であれば無視
+        If NaviFlg Or RecdNaviFlg1 Or RecdNaviFlg2 Or (NaviClk = 0 And NaviKey = 0) Then
+          RecdNaviFlg1 = True
+          RecdNaviFlg2 = True
+          Exit Sub
+        Else
+          RecdNaviFlg1 = True
+          RecdNaviFlg2 = True
+        End If
+
+        'ナビゲート起因の戻るボタン、フォーカス移動によるfocus()、location.replace()などの画面書換えを除外する(postData=text)
+        Navi_Active = False
+        Try
+          'フォアブラウザオブジェクト管理クラス更新
+          Dim lHwnd As Integer
+
+          lHwnd = GetFocusWindow()
+          SyncLock LockObj
+            If FrontIeDocWnC = 0 Then
+              If Not RecdIeOleObj Is Nothing Then
+                GetFrontIeObj(RecdIeOleObj.IeObj.HWND)
+              End If
+            End If
+
+            'フォアグラウンドオブジェクトと記録対象オブジェクト一致時に以下の判定処理
+            If lHwnd = FrontIeDocWnC Then
+              'キー操作、マウス操作起因による
+              If NaviKey <> 0 Then
+                Navi_Active = True
+              ElseIf NaviClk <> 0 Then
+                Dim strTagName, StrTag2 As String
+                Dim objHTML_Doc As mshtml.IHTMLDocument2
+                Dim objHTML_Ele As mshtml.IHTMLElement
+                strTagName = ""
+                StrTag2 = ""
+                objHTML_Doc = Nothing
+                objHTML_Ele = Nothing
+                If Not RecdIeOleObj Is Nothing Then
+                  objHTML_Doc = RecdIeOleObj.IeObj.Document
+                  objHTML_Ele = objHTML_Doc.activeElement
+                End If
+                If Not (objHTML_Ele Is Nothing) Then
+                  Try
+                    If Not (objHTML_Ele.tagName Is Nothing) Then
+                      strTagName = (objHTML_Ele.tagName)
+                    End If
+                    If Not (CObj(objHTML_Ele).type Is Nothing) Then
+                      StrTag2 = (CObj(objHTML_Ele).type)
+                    End If
+                    ''テキストボックス(input,text,password)上のクリック意外
+                  Catch ex As Exception
+                  End Try
+                End If
+                If (strTagName.ToLower = "input") And (StrTag2.ToLower = "text" Or StrTag2.ToLower = "password") Then
+                  '継続
+                Else
+                  Navi_Active = True
+                End If
+              End If
+            End If
+          End SyncLock
+        Catch ex As Exception
+          Call SystemError(strCls & "." & strFnc, ex, False)
+        End Try
+
+        '情報更新
+        Navi_Url = URL
+        Navi_Flags = Flags
+        Navi_TargetFrameName = TargetFrameName
+        Navi_PostData = PostData
+        Navi_Headers = Headers
+
+        NaviFlg = True
+
+        Do While NaviFlg
+          Call Application.DoEvents()
+          System.Threading.Thread.Sleep(100)
+        Loop
+      Catch ex As Exception
+        Call SystemError(strCls & "." & strFnc, ex, False)
+      End Try
+    End Sub
+
+    '' NavigateComplete2時にイベント発生（ナビゲート完了後）
+    Public Sub RecdIeOleEvt_NavigateComplete2(ByVal pDisp As Object, ByRef URL As Object)
+      Dim strCls, strFnc As String
+      Dim objStack As New System.Diagnostics.StackTrace(False)
+      strCls = objStack.GetFrame(0).GetMethod.ReflectedType.FullName
+      strFnc = objStack.GetFrame(0).GetMethod.Name
+      Try
+        SyncLock LockObj
+          If Not RecdIeOleObj Is Nothing Then
+            GetFrontIeObj(RecdIeOleObj.IeObj.HWND)
+          End If
+
+          ''操作シーケンス内ナビゲートフラグ１リセット
+          RecdNaviFlg1 = False
+        End SyncLock
+      Catch ex As Exception
+        Call SystemError(strCls & "." & strFnc, ex, False)
+      End Try
+    End Sub
+
+    '' OnQuit閉じるイベント時：記録対象オブジェクトの破棄
+    Public Sub RecdIeOleEvt_OnQuit()
+      Dim strCls, strFnc As String
+      Dim objStack As New System.Diagnostics.StackTrace(False)
+      strCls = objStack.GetFrame(0).GetMethod.ReflectedType.FullName
+      strFnc = objStack.GetFrame(0).GetMethod.Name
+      Try
+        SyncLock LockObj
+          If Not RecdIeOleObj Is Nothing Then
+            Call RecdIeOleObj.Close(True)
+          End If
+          RecdIeOleObj = Nothing
+        End SyncLock
+      Catch ex As Exception
+        Call SystemError(strCls & "." & strFnc, ex, False)
+      End Try
+    End Sub
+
+    ''-------------------------------------------------------
+    ' 機能: マクロコマンド記録用コレクションデータ操作関数群
+    ''-------------------------------------------------------
+
+    '' 記録用コレクションの削除
+    Private Sub RecDelete()
+      Try
+        ''ブラウザ生成カウンタ初期化
+        FrontIeDocNum = 0
+
+        ''デフォルト記録データ存在すれば削除
+        If File.Exists(clsMain.AppPath & DEF_PFATH) Then
+          File.Delete(clsMain.AppPath & DEF_PFATH)
+        End If
+      Catch ex As Exception
+      End Try
+    End Sub
+
+    '' 記録用コレクションへのデータ追加
+    Private Sub RecCollect(ByVal cmd As String, ByVal ttl As String, ByVal url As String, _
+     Optional ByVal frm As String = "", Optional ByVal tag As String = "", _
+     Optional ByVal typ As String = "", Optional ByVal nam As String = "", _
+     Optional ByVal val As String = "", Optional ByVal chk As String = "", _
+     Optional ByVal lnk As String = "", Optional ByVal txt As String = "", _
+     Optional ByVal ur2 As String = "")
+      Try
+        Dim objLN As Object
+        Dim arrStr() As String
+        Dim strBufFrm As String
+
+        'データ作成
+        objLN = Now.ToString("yyyy/MM/dd HH:mm:ss") & vbTab & _
+          cmd & vbTab & ttl & vbTab & url & vbTab & frm & vbTab & _
+          tag & vbTab & typ & vbTab & nam & vbTab & val & vbTab & _
+          chk & vbTab & lnk & vbTab & txt & vbTab & ur2 & vbTab
+        arrStr = Split(objLN, vbTab)
+
+        If cmd = REC_CMD_ACTN Then
+          strBufFrm = ""
+          If frm <> FROM_NONE Then
+            strBufFrm = frm
+          End If
+          'input[type=radio, checkbox]要素上でのchecked、onfocus、onchange、onclick操作を回避
+          If (tag.ToLower = "input") And ((typ.ToLower = "radio") Or (typ.ToLower = "checkbox")) Then
+            ' FORM行処理
+            Dim i As Integer
+            'radio,checkboxによるchecked操作スキップ処理準備
+            For i = RecdCollectn.Count To 0 Step -1
+              If RecdCollectn.Item(RecdCollectn.Count)(1) <> REC_CMD_FORM Then
+                Exit For
+              End If
+              If ttl.ToLower = RecdCollectn.Item(RecdCollectn.Count)(2).ToLower _
+                  And url.ToLower = RecdCollectn.Item(RecdCollectn.Count)(3).ToLower _
+                  And strBufFrm.ToLower = RecdCollectn.Item(RecdCollectn.Count)(4).ToLower _
+                  And tag.ToLower = RecdCollectn.Item(RecdCollectn.Count)(5).ToLower _
+                  And typ.ToLower = RecdCollectn.Item(RecdCollectn.Count)(6).ToLower _
+                  And nam.ToLower = RecdCollectn.Item(RecdCollectn.Count)(7).ToLower _
+                  Then
+                RecdCollectn.Remove(RecdCollectn.Count)
+              End If
+            Next
+          ElseIf (tag.ToLower = "select") Then
+            ' FORM行処理
+            Dim i As Integer
+            'Selectオプション項目選択操作重複スキップ処理準備
+            For i = RecdCollectn.Count To 0 Step -1
+              If RecdCollectn.Item(RecdCollectn.Count)(1) <> REC_CMD_FORM Then
+                Exit For
+              End If
+              If ttl.ToLower = RecdCollectn.Item(RecdCollectn.Count)(2).ToLower _
+                  And url.ToLower = RecdCollectn.Item(RecdCollectn.Count)(3).ToLower _
+                  And strBufFrm.ToLower = RecdCollectn.Item(RecdCollectn.Count)(4).ToLower _
+                  And tag.ToLower = RecdCollectn.Item(RecdCollectn.Count)(5).ToLower _
+                  And typ.ToLower = RecdCollectn.Item(RecdCollectn.Count)(6).ToLower _
+                  And nam.ToLower = RecdCollectn.Item(RecdCollectn.Count)(7).ToLower _
+                  Then
+                RecdCollectn.Remove(RecdCollectn.Count)
+              End If
+            Next
+          End If
+        ElseIf (cmd = REC_CMD_URL_) Or (cmd = REC_CMD_URLX) Then
+          '連続URL行処理（ナビゲーション動作発生時にコレクション最下位行にURLの記録が存在する場合は現ナビゲーションは記録スキップ）
+          RecdPagesCnt += 1
+          If RecdCollectn.Count > 0 Then
+            If _
+                ((RecdCollectn.Item(RecdCollectn.Count)(1) = REC_CMD_URL_) _
+                Or (RecdCollectn.Item(RecdCollectn.Count)(1) = REC_CMD_URLX)) _
+                Then
+              If RecdCollectn.Item(RecdCollectn.Count)(3) = url Then
+                RecdCollectn.Remove(RecdCollectn.Count)
+                RecdPagesCnt -= 1
+              End If
+            End If
+          End If
+        ElseIf (cmd = REC_CMD_URLW) Then
+          'URLW行処理（ナビゲーション動作発生時の直前にページ数インクリメントのみ実行）
+          RecdPagesCnt += 1
+        End If
+
+        'コレクション追加（戻り値不要）
+        Call RecdCollectn.Add(arrStr, Nothing, Nothing, Nothing)
+      Catch ex As Exception
+      End Try
+    End Sub
+
+    '' 記録用コレクションデータをファイル保存
+    Private Sub RecSave(ByVal strPath As String)
+      Dim objRC As New Collection
+      Dim objSW As StreamWriter = Nothing
+      Try
+        Dim strBuf1 As String
+        Dim i As Integer
+        'ファイル作成
+        If File.Exists(strPath) Then
+          File.Delete(strPath)
+        End If
+        objSW = New StreamWriter(strPath, False, System.Text.Encoding.GetEncoding("SHIFT-JIS"))
+        strBuf1 = ""
+        For i = 1 To Me.RecdCollectn.Count
+          ''行情報をシリアライズする（一部項目の簡易暗号化処理）
+          Me.RecdCollectn.Item(i)(8) = clsCriptDes3.CryptDesStrs(Me.RecdCollectn.Item(i)(8), True, "<DESKEY>")
+          If i = 1 Then
+            Me.RecdCollectn.Item(i)(13) = clsCriptDes3.CryptDesStrs(clsEnv.Fields.VersionDate2, True, "<DESKEY>")
+          Else
+            Me.RecdCollectn.Item(i)(13) = ""
+          End If
+          strBuf1 = _
+            Me.RecdCollectn.Item(i)(0) & vbTab & _
+            Me.RecdCollectn.Item(i)(1) & vbTab & _
+            Me.RecdCollectn.Item(i)(2) & vbTab & _
+            Me.RecdCollectn.Item(i)(3) & vbTab & _
+            Me.RecdCollectn.Item(i)(4) & vbTab & _
+            Me.RecdCollectn.Item(i)(5) & vbTab & _
+            Me.RecdCollectn.Item(i)(6) & vbTab & _
+            Me.RecdCollectn.Item(i)(7) & vbTab & _
+            Me.RecdCollectn.Item(i)(8) & vbTab & _
+            Me.RecdCollectn.Item(i)(9) & vbTab & _
+            Me.RecdCollectn.Item(i)(10) & vbTab & _
+            Me.RecdCollectn.Item(i)(11) & vbTab & _
+            Me.RecdCollectn.Item(i)(12) & vbTab & _
+            Me.RecdCollectn.Item(i)(13)
+          objSW.WriteLine(strBuf1)
+        Next
+      Catch ex As Exception
+      Finally
+        If objSW IsNot Nothing Then
+          objSW.Close()
+        End If
+      End Try
+    End Sub
+
+  End Class

@@ -1,0 +1,240 @@
+Imports Microsoft.VisualBasic.ControlChars
+
+''' <summary>
+''' Finds the document shown in an Internet Explorer window and keeps its URL and title in the
+''' public fields below. Callers read those fields after GetFrontIeObj returns.
+''' </summary>
+Module modFrontIe
+    ''' <summary>
+    ''' Makes SendMessageTimeout return at once instead of waiting when the target window is hung.
+    ''' </summary>
+    Private Const SMTO_ABORTIFHUNG As Integer = &H2
+    ''' <summary>
+    ''' The ANSI class name is read as bytes, which StripNulls decodes as Shift-JIS.
+    ''' </summary>
+    Private Declare Function GetClassName Lib "user32.dll" Alias "GetClassNameA" (ByVal hWnd As Int32, ByVal lpClassName() As Byte, ByVal nMaxCount As Int32) As Int32
+    Private Declare Function RegisterWindowMessage Lib "user32.dll" Alias "RegisterWindowMessageA" (ByVal lpString As String) As Integer
+    Private Declare Function ObjectFromLresult Lib "oleacc.dll" (ByVal lResult As Int32, ByRef riid As Guid, ByVal wParam As Int32, <System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.Interface)> ByRef ppvObject As Object) As Int32
+    Private Declare Function SendMessageTimeout Lib "user32.dll" Alias "SendMessageTimeoutA" (ByVal hWnd As IntPtr, ByVal msg As Integer, ByVal wParam As Int32, ByVal lParam As Int32, ByVal fuFlags As Int32, ByVal uTimeout As Int32, ByRef lpdwResult As Int32) As Int32
+    Private Declare Function FindWindow Lib "user32" Alias "FindWindowA" (ByVal lpClassName As String, ByVal lpWindowName As String) As Integer
+    Private Declare Function FindWindowEx Lib "user32" Alias "FindWindowExA" (ByVal hwndParent As Int32, ByVal hwndChildAfter As Int32, ByVal lpszClass As String, ByVal lpszWindow As String) As Int32
+    Private Declare Function EnumChildWindows Lib "user32.dll" (ByVal hwndParent As Int32, ByVal lpEnumFunc As D_EnumChildWindowsProc, ByVal lParam As Int32) As Int32
+    Private Delegate Function D_EnumChildWindowsProc(ByVal hWnd As Int32, ByVal lParam As Int32) As Int32
+
+    Public FrontIeDocObj As mshtml.IHTMLDocument2 = Nothing
+    Public FrontIeDocWnP As Int32 = 0
+    Public FrontIeDocWnC As Int32 = 0
+    Public FrontIeDocNum As Int32 = 0
+    Public FrontIeDocUrl As String = ""
+    Public FrontIeDocTtl As String = ""
+    Public FrontIeDocTtx As String = ""
+
+    Private FrontIeSetTtx As Boolean = False
+
+    '-------------------------------------------
+    '   機能：GetFrontIeObj
+    '   引数：
+    ' 戻り値：
+    '   補足：
+    '-------------------------------------------
+    Public Sub GetFrontIeObj(Optional ByVal hwnd As Int32 = 0)
+        Dim typStackTrace As New System.Diagnostics.StackTrace(False)
+        Dim strModuleName As String = typStackTrace.GetFrame(0).GetMethod.ReflectedType.FullName
+        Dim strFunctionName As String = typStackTrace.GetFrame(0).GetMethod.Name
+        Try
+            ' Cleared first so that a failed search leaves empty values rather than the previous
+            ' page's.
+            FrontIeDocWnP = 0
+            FrontIeDocWnC = 0
+            FrontIeDocUrl = ""
+            FrontIeDocTtl = ""
+            FrontIeDocTtx = ""
+
+            Call CloseFrontIeObj()
+            FrontIeSetTtx = False
+
+            ' With no handle given, the first top-level IEFrame window in Z order is used, which
+            ' is the frontmost one.
+            If hwnd = 0 Then
+                hwnd = FindWindowEx(0, 0, "IEFrame", Nothing)
+                FrontIeSetTtx = True
+            End If
+
+            If hwnd <> 0 Then
+                FrontIeDocWnP = hwnd
+                ' Enumeration is synchronous, so the fields are filled when this call returns. The
+                ' callback stops it at the first content window.
+                Call EnumChildWindows(hwnd, AddressOf EnumChildWindowsProc, 0)
+            End If
+
+        Catch oExcept As Exception
+            Call SystemError(strModuleName & "." & strFunctionName, oExcept, False)
+        End Try
+    End Sub
+
+    '-------------------------------------------
+    '   機能：CloseFrontIeObj
+    '   引数：
+    ' 戻り値：
+    '   補足：
+    '-------------------------------------------
+    Public Sub CloseFrontIeObj()
+        Dim typStackTrace As New System.Diagnostics.StackTrace(False)
+        Dim strModuleName As String = typStackTrace.GetFrame(0).GetMethod.ReflectedType.FullName
+        Dim strFunctionName As String = typStackTrace.GetFrame(0).GetMethod.Name
+        Try
+            If FrontIeDocObj IsNot Nothing Then FrontIeDocObj.close()
+        Catch oExcept As Exception
+            Call SystemError(strModuleName & "." & strFunctionName, oExcept, False)
+        End Try
+
+        ' Cleared outside the Try so the reference is dropped even if close fails.
+        FrontIeDocObj = Nothing
+    End Sub
+
+    '-------------------------------------------
+    '   機能：EnumChildWindowsProc
+    '   引数：
+    ' 戻り値：
+    '   補足：
+    '-------------------------------------------
+    Private Function EnumChildWindowsProc( _
+      ByVal hWnd As Int32, ByVal lParam As Int32 _
+      ) As Int32
+        Dim Lno As Int32
+        Dim typStackTrace As New System.Diagnostics.StackTrace(False)
+        Dim strModuleName As String = typStackTrace.GetFrame(0).GetMethod.ReflectedType.FullName
+        Dim strFunctionName As String = typStackTrace.GetFrame(0).GetMethod.Name
+        Try
+
+            ' The buffer starts zeroed and at most 255 bytes are written, so StripNulls always
+            ' finds a terminating NUL.
+            Dim ClassNameBuf(255) As Byte
+            Dim ClassName As String = ""
+            GetClassName(hWnd, ClassNameBuf, 255)
+            ClassName = StripNulls(ClassNameBuf)
+            If ClassName.ToLower = "internet explorer_server" Then
+
+                ' RegisterWindowMessage returns the same ID for the same name on every call.
+                Dim wBrowserClassNameGetMsg As Int32 = RegisterWindowMessage("WM_HTML_GETOBJECT")
+
+                ' Waits at most 1000 ms. A zero result means no document was returned, and the
+                ' window is skipped.
+                SendMessageTimeout(hWnd, wBrowserClassNameGetMsg, 0, 0, SMTO_ABORTIFHUNG, 1000, Lno)
+
+                If Lno Then
+                    Dim guidIHTMLDocument2 As New Guid("626FC520-A41E-11CF-A731-00A0C9082637")
+                    Call ObjectFromLresult(Lno, guidIHTMLDocument2, 0, FrontIeDocObj)
+                    ' Up to two tries, 100 ms apart, while the URL or title is still empty, as
+                    ' happens during loading. The second try accepts empty values.
+                    For Cnt As Int32 = 1 To 2
+                        Try
+                            If FrontIeDocObj IsNot Nothing Then
+
+                                Dim FrontIeDocTtlBuf As String = FrontIeDocObj.url
+                                Dim fIEDocTtlBuf As String = FrontIeDocTtlBuf.ToLower
+
+                                ' Documents whose URL starts with none of these schemes, such as
+                                ' res:, are skipped, and enumeration moves on to the next window.
+                                If _
+                                    fIEDocTtlBuf.IndexOf("ftp:") <> 0 And
+                                    fIEDocTtlBuf.IndexOf("http:") <> 0 And
+                                    fIEDocTtlBuf.IndexOf("https:") <> 0 And
+                                    fIEDocTtlBuf.IndexOf("about:") <> 0 And
+                                    fIEDocTtlBuf.IndexOf("file:") <> 0 And
+                                    fIEDocTtlBuf.IndexOf("gopher:") <> 0 And
+                                    fIEDocTtlBuf.IndexOf("news:") <> 0 Then
+
+                                    EnumChildWindowsProc = 1
+                                    Exit Function
+
+                                End If
+
+                                Dim FrontIeDocWnCBuf As String = FrontIeDocObj.title
+
+                                If (FrontIeDocTtlBuf = "" Or FrontIeDocWnCBuf = "") And Cnt < 2 Then
+
+                                    System.Threading.Thread.Sleep(100)
+
+                                Else
+
+                                    FrontIeDocWnC = hWnd
+                                    FrontIeDocUrl = FrontIeDocTtlBuf.Replace("\", "/")
+                                    FrontIeDocTtl = FrontIeDocWnCBuf
+
+                                    FrontIeDocTtx = FrontIeDocTtl
+
+                                    Exit For
+
+                                End If
+
+                            End If
+
+                        Catch oExcept As Exception
+                            ' Logged without a dialog. The wait gives the page time before the
+                            ' second try.
+                            Call SystemError(strModuleName & "." & strFunctionName & "#1", oExcept, False)
+                            System.Threading.Thread.Sleep(100)
+
+                        Finally
+                            '何もしない
+
+                        End Try
+                    Next
+
+                    Call CloseFrontIeObj()
+
+                End If
+
+                'プロセスは終了させる
+                Call CloseFrontIeObj()
+
+                ' Returning 0 stops enumeration, so only the first content window not skipped
+                ' above is used, even when no URL was read.
+                EnumChildWindowsProc = 0
+                Exit Function
+
+            End If
+
+        Catch oExcept As Exception
+            Call SystemError(strModuleName & "." & strFunctionName & "#2", oExcept, False)
+        End Try
+
+        ' Returning 1 continues enumeration, also after an exception in this window.
+        EnumChildWindowsProc = 1
+
+    End Function
+
+    Private Function StripNulls(ByVal bytOrg() As Byte) As String
+
+        ' Returns a string up to the first vbNullChar (chr(0)) in a
+        ' byte array. The byte array is assumed to contain a
+        ' null-terminated string.
+
+        Dim intPos As Integer
+        ' Byte 0 decodes to NUL in Shift-JIS, so cutting after decoding gives the same text as
+        ' cutting the bytes.
+        StripNulls = System.Text.Encoding.GetEncoding("SHIFT-JIS").GetString(bytOrg)
+        intPos = StripNulls.IndexOf(NullChar)
+        If intPos >= 0 Then
+            StripNulls = StripNulls.Substring(0, intPos)
+        End If
+
+    End Function
+    Private Sub SystemError(ByVal funcnm As String, ByVal ex As Exception)
+        Call SystemError(funcnm, ex, True)
+    End Sub
+    ''' <summary>
+    ''' Errors from logging or the dialog are dropped, so this overload never throws.
+    ''' </summary>
+    Private Sub SystemError(ByVal funcnm As String, ByVal ex As Exception, ByVal dsp As Boolean)
+        Try
+            Call WriteTraceLog(funcnm, ex)
+            If dsp Then
+                MessageBox.Show("<System Error>" & vbCrLf & funcnm & "  " & vbCrLf & vbCrLf & ex.Message, clsMain.ProgTitle, MessageBoxButtons.OK, MessageBoxIcon.Error)
+            End If
+        Catch oExcept As Exception
+        End Try
+    End Sub
+
+End Module

@@ -222,6 +222,7 @@ Partial Public Class frmMain
                 RecdStrTtlBk = ""
                 RecdShlIdxBk = -1
                 RecdCollectn = New Collection
+                Call RecDelete()
                 RecdPagesCnt = 0
                 RecdBeforTic = 0
                 RecdNaviFlg1 = False
@@ -627,10 +628,10 @@ Partial Public Class frmMain
 
                 ' PATHチェック
                 strPath = Fields.PlayFilePath
-                ' A path counts as absolute only with a drive colon at index 1 or a leading "\\".
-                ' Anything else, including strings shorter than 2, is taken as relative to
-                ' AppPath. For example, "Dat\a.wrp" becomes AppPath & "Dat\a.wrp".
-                If strPath.Length < 2 OrElse (Not strPath.Substring(1, 1) = ":" And Not strPath.Substring(0, 2) = "\\") Then
+                ' A path counts as absolute with a drive colon at index 1, a leading "\\" or a leading
+                ' "/" (the root on Mono). Anything else, including strings shorter than 2, is taken as
+                ' relative to AppPath. For example, "Dat\a.wrp" becomes AppPath & "Dat\a.wrp".
+                If strPath.Length < 2 OrElse (Not strPath.Substring(1, 1) = ":" And Not strPath.Substring(0, 2) = "\\" And Not strPath.StartsWith("/")) Then
                     strPath = AppPath & strPath
                 End If
                 ' An empty setting is rejected on its own test, since after the prefix step it

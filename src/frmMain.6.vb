@@ -182,6 +182,147 @@ Partial Public Class frmMain
       End Try
     End Sub
 
+    '' フォアグラウンドウィンドウのスレッドでフォーカスを持つウィンドウを取得
+    Private Function GetFocusWindow() As Integer
+      Dim lThread As Integer = GetWindowThreadProcessId(GetForegroundWindow(), 0)
+      Dim lMyThread As Integer = GetCurrentThreadId()
+      If lThread = 0 Or lThread = lMyThread Then
+        Return GetFocus()
+      End If
+      AttachThreadInput(lMyThread, lThread, 1)
+      GetFocusWindow = GetFocus()
+      AttachThreadInput(lMyThread, lThread, 0)
+    End Function
+
+    '' BeforeNavigate2で待機中のユーザー操作（クリック or Enterキー押下）を記録する
+    Private Sub tmrNavi_Tick(ByVal sender As Object, ByVal e As System.EventArgs) Handles tmrNavi.Tick
+      Dim strCls, strFnc As String
+      Dim objStack As New System.Diagnostics.StackTrace(False)
+      strCls = objStack.GetFrame(0).GetMethod.ReflectedType.FullName
+      strFnc = objStack.GetFrame(0).GetMethod.Name
+      If Not NaviFlg Then Exit Sub
+      Try
+        If Navi_Active And Not RecdIeOleObj Is Nothing Then
+          SyncLock LockObj
+            Dim objDoc As Object = RecdIeOleObj.IeObj.Document
+            Dim objEle As Object = Nothing
+            RecdFormValu = New Collection
+            If Not objDoc Is Nothing Then
+              '全フレームのフォーム値
+              Call CollectFormValue(objDoc)
+              Call SaveFormValue()
+              'アクティブ要素（フレーム内ならそのドキュメント）
+              objEle = GetActiveElement(objDoc)
+            End If
+            If objEle Is Nothing OrElse objEle.tagName.ToLower = "body" OrElse objEle.tagName.ToLower = "html" Then
+              RecCollect(REC_CMD_ACTX, OneLine(FrontIeDocTtl), OneLine(FrontIeDocUrl), _
+                "", "", "", "", "", "", "", "", OneLine(CStr(Navi_Url)))
+            Else
+              Dim strChk As String = ""
+              Dim strTyp As String = OneLine(GetEleProp(objEle, "type"))
+              If strTyp.ToLower = "radio" Or strTyp.ToLower = "checkbox" Then
+                strChk = CStr(objEle.checked)
+              End If
+              RecCollect(REC_CMD_ACTN, OneLine(objDoc.title), OneLine(objDoc.url), _
+                GetFormName(objDoc, objEle), OneLine(objEle.tagName), strTyp, OneLine(GetEleName(objEle)), _
+                OneLine(GetEleProp(objEle, "value")), strChk, OneLine(objEle.outerHTML), OneLine(objEle.outerText), OneLine(CStr(Navi_Url)))
+            End If
+            RecdFUrlActn = True
+            RecdFormValu = New Collection
+          End SyncLock
+        End If
+      Catch ex As Exception
+        Call SystemError(strCls & "." & strFnc, ex, False)
+      Finally
+        NaviFlg = False
+      End Try
+    End Sub
+
+    '' ドキュメント（全フレーム）のフォーム要素の値をRecdFormValuに集める
+    Private Sub CollectFormValue(ByVal objDoc As Object)
+      Dim objAll As Object = objDoc.all
+      For i As Integer = 0 To objAll.length - 1
+        Dim objEle As Object = objAll.item(i)
+        Dim strTag As String = objEle.tagName.ToLower
+        Dim strTyp As String = GetEleProp(objEle, "type")
+        If (strTag = "input" And (strTyp.ToLower = "text" Or strTyp.ToLower = "password" Or strTyp.ToLower = "checkbox" Or strTyp.ToLower = "radio")) _
+            Or strTag = "textarea" Or strTag = "select" Then
+          Dim strChk As String = ""
+          If strTyp.ToLower = "checkbox" Or strTyp.ToLower = "radio" Then
+            strChk = CStr(objEle.checked)
+          End If
+          RecdFormValu.Add(New String() {OneLine(objDoc.title), OneLine(objDoc.url), GetFormName(objDoc, objEle), OneLine(objEle.tagName), _
+            OneLine(strTyp), OneLine(GetEleName(objEle)), OneLine(GetEleProp(objEle, "value")), strChk})
+        End If
+      Next
+      For f As Integer = 0 To objDoc.frames.length - 1
+        Try
+          Call CollectFormValue(objDoc.frames.item(f).document)
+        Catch ex As Exception
+        End Try
+      Next
+    End Sub
+
+    '' アクティブ要素（フレームの場合はフレーム内ドキュメントのアクティブ要素、objDocはそのドキュメント）
+    Private Function GetActiveElement(ByRef objDoc As Object) As Object
+      Dim objEle As Object = objDoc.activeElement
+      If Not objEle Is Nothing Then
+        If objEle.tagName.ToLower <> "frame" And objEle.tagName.ToLower <> "iframe" Then
+          Return objEle
+        End If
+      End If
+      For f As Integer = 0 To objDoc.frames.length - 1
+        Try
+          Dim objFrmDoc As Object = objDoc.frames.item(f).document
+          Dim objRet As Object = GetActiveElement(objFrmDoc)
+          If Not objRet Is Nothing AndAlso objRet.tagName.ToLower <> "body" Then
+            objDoc = objFrmDoc
+            Return objRet
+          End If
+        Catch ex As Exception
+        End Try
+      Next
+      Return objEle
+    End Function
+
+    '' 要素を含むフォームの名前（名前が無ければid、フォーム外ならFROM_NONE）
+    Private Function GetFormName(ByVal objDoc As Object, ByVal objEle As Object) As String
+      For i As Integer = 0 To objDoc.forms.length - 1
+        Dim objFrm As Object = objDoc.forms.item(i)
+        For j As Integer = 0 To objFrm.all.length - 1
+          If objFrm.all.item(j) Is objEle Then
+            Return OneLine(GetEleName(objFrm))
+          End If
+        Next
+      Next
+      Return FROM_NONE
+    End Function
+
+    '' 要素の名前（名前が無ければid）
+    Private Function GetEleName(ByVal objEle As Object) As String
+      GetEleName = GetEleProp(objEle, "name")
+      If GetEleName = "" Then
+        GetEleName = GetEleProp(objEle, "id")
+      End If
+    End Function
+
+    '' 要素のプロパティ（無い場合は""）
+    Private Function GetEleProp(ByVal objEle As Object, ByVal strProp As String) As String
+      Try
+        GetEleProp = CStr(CallByName(objEle, strProp, CallType.Get))
+      Catch ex As Exception
+        GetEleProp = ""
+      End Try
+    End Function
+
+    '' 記録ファイルは１行１レコード、タブ区切りのため改行・タブを除く
+    Private Function OneLine(ByVal str As String) As String
+      If str Is Nothing Then
+        Return ""
+      End If
+      Return str.Replace(vbCr, "").Replace(vbLf, "").Replace(vbTab, " ")
+    End Function
+
     ''-------------------------------------------------------
     ' 機能: マクロコマンド記録用コレクションデータ操作関数群
     ''-------------------------------------------------------
@@ -302,9 +443,9 @@ Partial Public Class frmMain
         strBuf1 = ""
         For i = 1 To Me.RecdCollectn.Count
           ''行情報をシリアライズする（一部項目の簡易暗号化処理）
-          Me.RecdCollectn.Item(i)(8) = clsCriptDes3.CryptDesStrs(Me.RecdCollectn.Item(i)(8), True, "<DESKEY>")
+          Me.RecdCollectn.Item(i)(8) = clsCriptDes3.CryptDesStrs(Me.RecdCollectn.Item(i)(8), True, "20050530")
           If i = 1 Then
-            Me.RecdCollectn.Item(i)(13) = clsCriptDes3.CryptDesStrs(clsEnv.Fields.VersionDate2, True, "<DESKEY>")
+            Me.RecdCollectn.Item(i)(13) = clsCriptDes3.CryptDesStrs(clsEnv.Fields.VersionDate2, True, "20050530")
           Else
             Me.RecdCollectn.Item(i)(13) = ""
           End If

@@ -14,10 +14,10 @@ Module modFrontIe
     ''' </summary>
     Private Declare Function GetClassName Lib "user32.dll" Alias "GetClassNameA" (ByVal hWnd As Int32, ByVal lpClassName() As Byte, ByVal nMaxCount As Int32) As Int32
     Private Declare Function RegisterWindowMessage Lib "user32.dll" Alias "RegisterWindowMessageA" (ByVal lpString As String) As Integer
-    Private Declare Function ObjectFromLresult Lib "oleacc.dll" (ByVal lResult As Int32, ByRef riid As Guid, ByVal wParam As Int32, <System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.Interface)> ByRef ppvObject As Object) As Int32
+    Private Declare Function ObjectFromLresult Lib "oleacc.dll" (ByVal lResult As Int32, ByRef riid As Guid, ByVal wParam As Int32, <System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.Interface), System.Runtime.InteropServices.Out()> ByRef ppvObject As Object) As Int32
     Private Declare Function SendMessageTimeout Lib "user32.dll" Alias "SendMessageTimeoutA" (ByVal hWnd As IntPtr, ByVal msg As Integer, ByVal wParam As Int32, ByVal lParam As Int32, ByVal fuFlags As Int32, ByVal uTimeout As Int32, ByRef lpdwResult As Int32) As Int32
     Private Declare Function FindWindow Lib "user32" Alias "FindWindowA" (ByVal lpClassName As String, ByVal lpWindowName As String) As Integer
-    Private Declare Function FindWindowEx Lib "user32" Alias "FindWindowExA" (ByVal hwndParent As Int32, ByVal hwndChildAfter As Int32, ByVal lpszClass As String, ByVal lpszWindow As String) As Int32
+    Private Declare Function FindWindowEx Lib "user32" Alias "FindWindowExA" (ByVal hwndParent As Int32, ByVal hwndChildAfter As Int32, <System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.LPStr)> ByVal lpszClass As String, <System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.LPStr)> ByVal lpszWindow As String) As Int32
     Private Declare Function EnumChildWindows Lib "user32.dll" (ByVal hwndParent As Int32, ByVal lpEnumFunc As D_EnumChildWindowsProc, ByVal lParam As Int32) As Int32
     Private Delegate Function D_EnumChildWindowsProc(ByVal hWnd As Int32, ByVal lParam As Int32) As Int32
 
@@ -71,6 +71,72 @@ Module modFrontIe
             Call SystemError(strModuleName & "." & strFunctionName, oExcept, False)
         End Try
     End Sub
+
+    '-------------------------------------------
+    '   機能：SetWebFormValue
+    '   引数：hwnd = Internet Explorer_Serverウィンドウ
+    '       ：col  = FORM行 (0)title (1)url (2)form (3)tag (4)type (5)name (6)value (7)checked
+    '   補足：設定できた行の(16)に印を付ける
+    '-------------------------------------------
+    Public Sub SetWebFormValue(ByVal hwnd As Int32, ByVal col As Collection)
+        Dim typStackTrace As New System.Diagnostics.StackTrace(False)
+        Dim strModuleName As String = typStackTrace.GetFrame(0).GetMethod.ReflectedType.FullName
+        Dim strFunctionName As String = typStackTrace.GetFrame(0).GetMethod.Name
+        Try
+            Dim Lno As Int32
+            Dim objDoc As Object = Nothing
+            SendMessageTimeout(New IntPtr(hwnd), RegisterWindowMessage("WM_HTML_GETOBJECT"), 0, 0, SMTO_ABORTIFHUNG, 1000, Lno)
+            If Lno = 0 Then Exit Sub
+            Call ObjectFromLresult(Lno, New Guid("626FC520-A41E-11CF-A731-00A0C9082637"), 0, objDoc)
+            If objDoc Is Nothing Then Exit Sub
+            For Each wk As String() In col
+                If SetFormValueDoc(objDoc, wk) Then
+                    wk(16) = "1"
+                End If
+            Next
+        Catch oExcept As Exception
+            Call SystemError(strModuleName & "." & strFunctionName, oExcept, False)
+        End Try
+    End Sub
+
+    ' フォーム（名前またはid、無ければドキュメント全体）内で tag・type・name（radio・checkboxはvalueも）
+    ' が一致する要素に値を設定する。フレーム内も探す。
+    Private Function SetFormValueDoc(ByVal objDoc As Object, ByVal wk() As String) As Boolean
+        Dim objScope As Object = objDoc
+        For i As Int32 = 0 To objDoc.forms.length - 1
+            Dim objFrm As Object = objDoc.forms.item(i)
+            If objFrm.name = wk(2) Or objFrm.id = wk(2) Then
+                objScope = objFrm
+                Exit For
+            End If
+        Next
+        Dim objAll As Object = objScope.all
+        For i As Int32 = 0 To objAll.length - 1
+            Dim objEle As Object = objAll.item(i)
+            Try
+                If objEle.tagName.ToLower = wk(3).ToLower AndAlso CStr(objEle.type).ToLower = wk(4).ToLower _
+                    AndAlso (objEle.name = wk(5) Or objEle.id = wk(5)) Then
+                    If wk(4).ToLower = "radio" Or wk(4).ToLower = "checkbox" Then
+                        If objEle.value = wk(6) Then
+                            objEle.checked = (wk(7) = CStr(True))
+                            Return True
+                        End If
+                    Else
+                        objEle.value = wk(6)
+                        Return True
+                    End If
+                End If
+            Catch oExcept As Exception
+            End Try
+        Next
+        For f As Int32 = 0 To objDoc.frames.length - 1
+            Try
+                If SetFormValueDoc(objDoc.frames.item(f).document, wk) Then Return True
+            Catch oExcept As Exception
+            End Try
+        Next
+        Return False
+    End Function
 
     '-------------------------------------------
     '   機能：CloseFrontIeObj

@@ -60,7 +60,13 @@ Public Module TestUtil
         Dim asm As Assembly = GetType(WebRecPlay.frmMain).Assembly
         Dim forms As Object = asm.GetType("WebRecPlay.My.MyProject").GetProperty("Forms", AnyMember).GetValue(Nothing)
         Dim frm As WebRecPlay.frmMain = forms.GetType().GetProperty("frmMain", AnyMember).GetValue(forms)
-        If Not frm.Visible Then frm.Show()
+        If Not frm.Visible Then
+            frm.Show()
+            ' Load took the test runner's command line for an unattended play: undo that before it starts.
+            CType(GetPrivate(frm, "_tmrBat"), System.Windows.Forms.Timer).Enabled = False
+            SetPrivate(frm, "PlayBatchMod", False)
+            WebRecPlay.clsEnv.initialize()
+        End If
         Return frm
     End Function
 

@@ -39,6 +39,12 @@ Public Class frmLicense
         End Try
     End Sub
 
+    ' Shown with ShowDialog, which leaves the form undisposed: dispose it here, so that Mono's finalizer
+    ' does not tear it down after the display has closed. My.Forms makes a new one on the next use.
+    Private Sub frmLicense_FormClosed(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosedEventArgs) Handles Me.FormClosed
+        Me.Dispose()
+    End Sub
+
     Private Sub SystemError(ByVal funcnm As String, ByVal ex As Exception)
         Call SystemError(funcnm, ex, True)
     End Sub

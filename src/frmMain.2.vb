@@ -125,6 +125,7 @@ Partial Public Class frmMain
                 ' 再生中の場合
                 Call StopPlay()
                 ' 終了
+                Me.nicMain.Visible = False
                 Me.nicMain.Icon = Nothing
                 Call WriteTraceLog(className & "-----E N D-----", Nothing)
             End SyncLock
@@ -442,7 +443,7 @@ Partial Public Class frmMain
                 strTitla = strTitlb.Substring(0, lngIdx)
                 If del Then
                     '末尾文字列削除
-                    bytTitle = System.Text.Encoding.GetEncoding("SHIFT-JIS").GetBytes(strTitla)
+                    bytTitle = System.Text.Encoding.GetEncoding("SHIFT-JIS").GetBytes(strTitla & vbNullChar)
                     Call SendMessage(lngHwnd, WM_SETTEXT, 0, bytTitle)
                 End If
             End If
@@ -460,7 +461,7 @@ Partial Public Class frmMain
                 ' count send no WM_SETTEXT.
                 If strTitla <> strTitlb Then
                     '末尾文字列追加
-                    bytTitle = System.Text.Encoding.GetEncoding("SHIFT-JIS").GetBytes(strTitla)
+                    bytTitle = System.Text.Encoding.GetEncoding("SHIFT-JIS").GetBytes(strTitla & vbNullChar)
                     Call SendMessage(lngHwnd, WM_SETTEXT, 0, bytTitle)
                 End If
             End If

@@ -5,9 +5,17 @@ Public Class CoreTests
     Public Sub StartWritesSettingsAndAnEmptyUnattendedPlayEndsTheProgram()
         Dim dir As String = FreshInstall()
         File.WriteAllText(Path.Combine(dir, "empty.wrp"), "")
-        Using p As Process = StartProgram(dir, Path.Combine(dir, "empty.wrp"))
-            Assert.True(p.WaitForExit(60000), "the program did not close itself")
-        End Using
+        ' With a system tray, as a user's desktop has: the tray icon must be gone before the program ends.
+        Dim tray As Process = Process.Start("trayer", "--edge top --align right")
+        Try
+            Threading.Thread.Sleep(1000)
+            Using p As Process = StartProgram(dir, Path.Combine(dir, "empty.wrp"))
+                Assert.True(p.WaitForExit(20000), "the program did not close itself")
+                Assert.Equal(0, p.ExitCode)
+            End Using
+        Finally
+            tray.Kill()
+        End Try
         Assert.Contains("<UrlToUrlTimer>5000</UrlToUrlTimer>", File.ReadAllText(Path.Combine(dir, "Env", "Env.xml")))
         Assert.True(Directory.Exists(Path.Combine(dir, "Dat")))
         Dim log As String = File.ReadAllText(Path.Combine(dir, "Trace.log"))

@@ -73,9 +73,8 @@ Partial Public Class frmMain
             ' swallowed so an icon failure never stops recording or playback.
             Dim img As System.Drawing.Image = imgList.Images(idx)
             Using bmp As New System.Drawing.Bitmap(img)
-                Using ico As System.Drawing.Icon = System.Drawing.Icon.FromHandle(bmp.GetHicon())
-                    nicMain.Icon = ico
-                End Using
+                ' The icon stays undisposed: the tray reads it again on every later change.
+                nicMain.Icon = System.Drawing.Icon.FromHandle(bmp.GetHicon())
             End Using
         Catch ex As Exception
         End Try

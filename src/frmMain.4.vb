@@ -102,7 +102,8 @@ Partial Public Class frmMain
     ''' <summary>
     ''' strVal holds the recorded step. (4) is the form name or FROM_NONE, (5) is the tag name, (10)
     ''' is the recorded outerHTML, (11) is the recorded text, and (12) is the frame target text.
-    ''' Returns the first match, else the form or document that was searched, else Nothing.
+    ''' Returns the first match, else the form that was searched, else Nothing (also for the document,
+    ''' which is no element, so that the caller navigates to (12) after TimeoutTimer).
     ''' </summary>
     Private Function SearchElement(ByVal strVal As String(), ByVal spDoc As mshtml.IHTMLDocument2) As IHTMLElement
         Dim k As Integer
@@ -285,14 +286,12 @@ Partial Public Class frmMain
                     End If
                     ' The query is cut off, then leading "." and "/" are stripped, so
                     ' "../f/top.htm?x=1" becomes "f/top.htm". This is matched as a substring of
-                    ' the document URL. An empty result makes Substring throw in the While test;
-                    ' that is outside the inner Try, so the outer Catch returns Nothing without
-                    ' visiting child frames.
+                    ' the document URL. An empty result matches any document URL.
                     Dim ind As Integer = xSrc.IndexOf("?")
                     If ind >= 0 Then
                         xSrc = xSrc.Substring(0, ind)
                     End If
-                    While xSrc.Substring(0, 1) = "." Or xSrc.Substring(0, 1) = "/"
+                    While xSrc.StartsWith(".") Or xSrc.StartsWith("/")
                         xSrc = xSrc.Substring(1)
                     End While
 
@@ -321,10 +320,10 @@ Partial Public Class frmMain
                                     Dim strAction As String = GetOneUrl(obj.outerHTML, "form", "action")
                                     ' An empty action matches any target, since IndexOf("") is 0.
                                     If strVal(WM_SETTEXT).IndexOf(strAction) >= 0 Then
-                                        ' The scan runs from just after the form to the end of the
-                                        ' whole document, not only over the form's own children.
-                                        For j = k + 1 To xObjCol.length - 1
-                                            Dim eobj As IHTMLElement = xObjCol.item(j)
+                                        ' The scan runs over the form's own elements, which follow
+                                        ' the form in the document's list.
+                                        For j = k + 1 To k + xObjCol.item(k).all.length
+                                            Dim eobj As Object = xObjCol.item(j)
                                             If eobj.tagName.ToString.ToLower = "input" Then
                                                 Select Case eobj.type.ToLower
                                                     Case "submit"
@@ -390,8 +389,8 @@ Partial Public Class frmMain
                 End Try
             Next f
 
-            ' If no element matched, the form or document that was searched is returned as a
-            ' fallback.
+            ' If no element matched, the form that was searched is returned as a fallback; the
+            ' document is no element, so its conversion fails and Nothing is returned.
             If xObj IsNot Nothing Then
                 Return xObj
             End If

@@ -148,7 +148,7 @@ Partial Public Class frmMain
         Try
             ' Only the first "<"+tag1 is examined, and the search runs on the lowercased markup,
             ' so one call yields at most one URL.
-            posDelimM = html.ToLower.IndexOf("<" + tag1)
+            posDelimM = html.ToLower.IndexOf("<" + tag1.ToLower)
             If posDelimM >= 0 Then
                 posTmp1 = posDelimM
                 Do

@@ -370,7 +370,7 @@ Partial Public Class frmMain
             ' FORM行処理
             Dim i As Integer
             'radio,checkboxによるchecked操作スキップ処理準備
-            For i = RecdCollectn.Count To 0 Step -1
+            For i = RecdCollectn.Count To 1 Step -1
               If RecdCollectn.Item(RecdCollectn.Count)(1) <> REC_CMD_FORM Then
                 Exit For
               End If
@@ -388,7 +388,7 @@ Partial Public Class frmMain
             ' FORM行処理
             Dim i As Integer
             'Selectオプション項目選択操作重複スキップ処理準備
-            For i = RecdCollectn.Count To 0 Step -1
+            For i = RecdCollectn.Count To 1 Step -1
               If RecdCollectn.Item(RecdCollectn.Count)(1) <> REC_CMD_FORM Then
                 Exit For
               End If
@@ -425,6 +425,7 @@ Partial Public Class frmMain
         'コレクション追加（戻り値不要）
         Call RecdCollectn.Add(arrStr, Nothing, Nothing, Nothing)
       Catch ex As Exception
+        Call SystemError("RecCollect", ex, False)
       End Try
     End Sub
 
@@ -467,6 +468,7 @@ Partial Public Class frmMain
           objSW.WriteLine(strBuf1)
         Next
       Catch ex As Exception
+        Call SystemError("RecSave", ex)
       Finally
         If objSW IsNot Nothing Then
           objSW.Close()

@@ -201,8 +201,10 @@ Module modFrontIe
                                 Dim fIEDocTtlBuf As String = FrontIeDocTtlBuf.ToLower
 
                                 ' Documents whose URL starts with none of these schemes, such as
-                                ' res:, are skipped, and enumeration moves on to the next window.
+                                ' res:, are skipped, and enumeration moves on to the next window. An
+                                ' empty URL (still loading) is not skipped but tried again below.
                                 If _
+                                    fIEDocTtlBuf <> "" And
                                     fIEDocTtlBuf.IndexOf("ftp:") <> 0 And
                                     fIEDocTtlBuf.IndexOf("http:") <> 0 And
                                     fIEDocTtlBuf.IndexOf("https:") <> 0 And

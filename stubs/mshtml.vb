@@ -13,7 +13,6 @@ Namespace mshtml
         ReadOnly Property outerHTML As String
         ReadOnly Property outerText As String
         ReadOnly Property id As String
-        ReadOnly Property type As String
         Sub click()
     End Interface
 
@@ -196,7 +195,7 @@ Namespace mshtml
                 Return Attr("name")
             End Get
         End Property
-        Public ReadOnly Property type As String Implements IHTMLElement.type
+        Public ReadOnly Property type As String
             Get
                 Dim t = Attr("type").ToLowerInvariant()
                 Select Case N.Name

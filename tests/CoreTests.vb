@@ -62,6 +62,8 @@ Public Class CoreTests
                  Assert.Equal("pw", rows(2)(7))
                  Assert.Equal("", rows(2)(13))
                  Assert.Equal(WebRecPlay.clsEnv.Fields.VersionDate2, rows(1)(13))
+                 ' A file that can't be written is reported, not taken as saved.
+                 Assert.Contains("RecSave", Answering(Sub() CallPrivate(frm, "RecSave", Path.Combine(file & ".missing", "x.wrp"))))
              End Sub)
     End Sub
 

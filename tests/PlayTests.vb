@@ -123,6 +123,7 @@ Public Class PlayTests
                  Assert.Equal("b.html", CallPrivate(frm, "GetOneUrl", "<a href=b.html title=t>B</a>", "a", "href"))
                  Assert.Equal("", CallPrivate(frm, "GetOneUrl", "<a href="""">B</a>", "a", "href"))
                  Assert.Equal("", CallPrivate(frm, "GetOneUrl", "<a name=""n"">B</a><a href=""c.html"">", "a", "href"))
+                 Assert.Equal("b.html", CallPrivate(frm, "GetOneUrl", "<a href=""b.html"">B</a>", "A", "href"))
              End Sub)
     End Sub
 
@@ -149,6 +150,9 @@ Public Class PlayTests
                  ' No element of that value in the form: the form itself comes back; outside any form, nothing.
                  Assert.Same(doc.forms.item(1), CallPrivate(frm, "SearchElement", rec("f1", "INPUT", "submit", "go", "Save", "", ""), doc))
                  Assert.Null(CallPrivate(frm, "SearchElement", rec("F<*>", "INPUT", "submit", "go", "Other", "", ""), doc))
+                 ' A frame step takes the button of the first form whose action fits, not of a later form.
+                 Dim frameStep As String() = rec("F<*>", "FRAME", "", "", "", "<frame src=""" & Path.GetFileName(page) & """>", "")
+                 Assert.Same(doc.forms.item(0).all.item(1), CallPrivate(frm, "SearchElement", frameStep, doc))
                  wb.Quit()
              End Sub)
     End Sub

@@ -17,6 +17,49 @@ Public Class RecordTests
         Throw New Exception(tag & " " & name & " not on the page")
     End Function
 
+    ''' <summary>A document still loading: its URL reads "" the first time.</summary>
+    <Runtime.InteropServices.ComVisible(True)>
+    Public Class LoadingDoc
+        Implements mshtml.IHTMLDocument2
+        Private Reads As Integer
+        Public ReadOnly Property url As String Implements mshtml.IHTMLDocument2.url
+            Get
+                Reads += 1
+                Return If(Reads = 1, "", "http://h/a")
+            End Get
+        End Property
+        Public ReadOnly Property title As String Implements mshtml.IHTMLDocument2.title
+            Get
+                Return "A"
+            End Get
+        End Property
+        Public ReadOnly Property all As Object Implements mshtml.IHTMLDocument2.all
+        Public ReadOnly Property forms As Object Implements mshtml.IHTMLDocument2.forms
+        Public ReadOnly Property frames As Object Implements mshtml.IHTMLDocument2.frames
+        Public ReadOnly Property activeElement As mshtml.IHTMLElement Implements mshtml.IHTMLDocument2.activeElement
+        Public Sub close() Implements mshtml.IHTMLDocument2.close
+        End Sub
+    End Class
+
+    <Runtime.InteropServices.DllImport("libwin32stub.so")>
+    Private Shared Sub ws_set_document(ByVal server As Integer, ByVal punk As IntPtr)
+    End Sub
+
+    <Fact>
+    Public Sub TheFrontDocumentIsReadAgainWhileItsUrlIsEmpty()
+        OnUi(Sub()
+                 Dim wb As New SHDocVw.WebBrowser
+                 Try
+                     ws_set_document(wb.HWND + 1, Runtime.InteropServices.Marshal.GetIUnknownForObject(New LoadingDoc))
+                     Dim front As Type = GetType(WebRecPlay.frmMain).Assembly.GetType("WebRecPlay.modFrontIe")
+                     front.GetMethod("GetFrontIeObj").Invoke(Nothing, New Object() {wb.HWND})
+                     Assert.Equal("http://h/a", front.GetField("FrontIeDocUrl").GetValue(Nothing))
+                 Finally
+                     wb.Quit()
+                 End Try
+             End Sub)
+    End Sub
+
     <Fact>
     Public Sub RecordsPagesFormValuesAndClicks()
         Dim dir As String = Path.Combine(Path.GetTempPath(), "wrprec" & Guid.NewGuid().ToString("N"))

@@ -753,7 +753,7 @@ Partial Public Class frmMain
                 parentHWnd = GetParent(childHWnd)
                 '探しているウィンドウかチェック
                 If parentHWnd = FrontIeDocWnP Then
-                    PostMessage(childHWnd, WM_KEYDOWN, WM_GETTEXT, &H1E)
+                    PostMessage(childHWnd, WM_KEYDOWN, Keys.Enter, &H1E)
                 Else
                     '名前がIe_Name(=空白の場合)は無視
                     If FrontIeDocTtl = "" Then
@@ -765,7 +765,7 @@ Partial Public Class frmMain
                     ' A prefix match still accepts a parent whose caption has extra text after
                     ' FrontIeDocTtl.
                     If strCaption.StartsWith(FrontIeDocTtl) = True Then
-                        PostMessage(childHWnd, WM_KEYDOWN, WM_GETTEXT, &H1E)
+                        PostMessage(childHWnd, WM_KEYDOWN, Keys.Enter, &H1E)
                     End If
                 End If
             Loop

@@ -632,7 +632,7 @@ Partial Public Class frmMain
                                         ' method. Errors from focus or click are swallowed, and
                                         ' the step still counts as done.
                                         CObj(tagEle).focus()
-                                        PostMessage(FrontIeDocWnC, WM_KEYDOWN, WM_GETTEXT, 30)
+                                        PostMessage(FrontIeDocWnC, WM_KEYDOWN, Keys.Enter, 30)
                                         ' ウランに乗っ取り？みたい!
 
                                     ElseIf mode = 2 Then
@@ -664,7 +664,7 @@ Partial Public Class frmMain
 
                                         PlayDownload = True
                                         ' URL指定したところに行く
-                                        PlayIeOleObj.IeObj.Navigate(PlayRecdsCol.Item(PlayRecdsIdx)(WM_SETTEXT))
+                                        PlayIeOleObj.IeObj.Navigate(PlayRecdsCol.Item(PlayRecdsIdx)(12))
 
                                     Catch ex As Exception
                                     End Try
@@ -702,7 +702,7 @@ Partial Public Class frmMain
                                 PlayDownload = True
                                 ' ACTX records always navigate after the URL wait instead of
                                 ' searching for an element.
-                                PlayIeOleObj.IeObj.Navigate(PlayRecdsCol.Item(PlayRecdsIdx)(WM_SETTEXT))
+                                PlayIeOleObj.IeObj.Navigate(PlayRecdsCol.Item(PlayRecdsIdx)(12))
 
                                 ' 遅らせることでスクロール?等うまくいく悪あがき!
                                 ' moveもやり方なのか?

@@ -311,15 +311,14 @@ Partial Public Class frmMain
                                         AHref = GetOneUrl(obj.outerHTML, "a", "name")
                                     End If
                                     If AHref <> "" Then
-                                        ' WM_SETTEXT is &HC, so this reads strVal(12).
-                                        If strVal(WM_SETTEXT).IndexOf(AHref) >= 0 Then
+                                        If strVal(12).IndexOf(AHref) >= 0 Then
                                             Return obj
                                         End If
                                     End If
                                 ElseIf obj.tagName.ToString.ToLower = "form" Then
                                     Dim strAction As String = GetOneUrl(obj.outerHTML, "form", "action")
                                     ' An empty action matches any target, since IndexOf("") is 0.
-                                    If strVal(WM_SETTEXT).IndexOf(strAction) >= 0 Then
+                                    If strVal(12).IndexOf(strAction) >= 0 Then
                                         ' The scan runs over the form's own elements, which follow
                                         ' the form in the document's list.
                                         For j = k + 1 To k + xObjCol.item(k).all.length

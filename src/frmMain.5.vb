@@ -287,9 +287,9 @@ Partial Public Class frmMain
                         ' window is not already visible.
                         If GetAsyncKeyState(Keys.RButton) = 0 AndAlso Not Me.objWait.Visible Then
 
-                            ' Index -8 makes the IE window its owner, so the wait window stays
-                            ' above that browser.
-                            Call SetWindowLong(Me.objWait.Handle, -8, Me.RecdIeOleObj.IeObj.HWND) 'GWL_HWNDPARENT
+                            ' GWL_HWNDPARENT makes the IE window its owner, so the wait window
+                            ' stays above that browser.
+                            Call SetWindowLong(Me.objWait.Handle, GWL_HWNDPARENT, Me.RecdIeOleObj.IeObj.HWND)
                             Me.objWait.Visible = True
                             Call SetForegroundWindow(Me.objWait.Handle)
 

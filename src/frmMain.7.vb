@@ -81,7 +81,7 @@ Partial Public Class frmMain
                 ReDim Preserve buff1(19)
                 ' Fields 8 and 13 are stored encrypted and are decrypted with the same key string.
                 buff1(8) = clsCriptDes3.CryptDesStrs(buff1(8), False, "20050530")
-                buff1(WM_GETTEXT) = clsCriptDes3.CryptDesStrs(buff1(WM_GETTEXT), False, "20050530")
+                buff1(13) = clsCriptDes3.CryptDesStrs(buff1(13), False, "20050530")
                 rtCol.Add(buff1)
             Loop
         Catch oExcept As Exception

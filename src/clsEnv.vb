@@ -70,7 +70,7 @@ Public Class clsEnv
     ''' </summary>
     Public Shared Sub serialize()
         Dim sAppPath As String = AppDomain.CurrentDomain.BaseDirectory
-        Dim sCsvPath As String = sAppPath & FLD_SETTINGS & "\" & FIL_SETTINGS
+        Dim sXmlPath As String = sAppPath & FLD_SETTINGS & "\" & FIL_SETTINGS
         Dim sMsg As String
 
         Try
@@ -78,13 +78,13 @@ Public Class clsEnv
             If IO.Directory.Exists(sAppPath & FLD_SETTINGS) = False Then
                 IO.Directory.CreateDirectory(sAppPath & FLD_SETTINGS)
             End If
-            Dim sw As New StreamWriter(sCsvPath, False, System.Text.Encoding.Default)
+            Dim sw As New StreamWriter(sXmlPath, False, System.Text.Encoding.Default)
             Try
                 Dim xs As New  _
                     XmlSerializer(GetType(clsEnvF))
                 xs.Serialize(sw, Fields)
             Catch ex As Exception
-                sMsg = "環境設定ファイル(" & sCsvPath & ")の書き込みに失敗しました。"
+                sMsg = "環境設定ファイル(" & sXmlPath & ")の書き込みに失敗しました。"
                 Call WriteTraceLog("Serialize Error:" & sMsg, Nothing)
                 Call WriteTraceLog("Serialize Error:" & ex.Message, Nothing)
                 Throw New Exception(sMsg, ex)
@@ -93,7 +93,7 @@ Public Class clsEnv
                 sw.Close()
             End Try
         Catch ex As Exception
-            sMsg = "環境設定ファイル(" & sCsvPath & ")の書き込みに失敗しました。"
+            sMsg = "環境設定ファイル(" & sXmlPath & ")の書き込みに失敗しました。"
             Call WriteTraceLog("Serialize Error:" & sMsg, Nothing)
             Call WriteTraceLog("Serialize Error:" & ex.Message, Nothing)
             Throw New Exception(sMsg, ex)
@@ -106,18 +106,18 @@ Public Class clsEnv
     ''' </summary>
     Public Shared Sub deserialize()
         Dim sAppPath As String = AppDomain.CurrentDomain.BaseDirectory
-        Dim sCsvPath As String = sAppPath & FLD_SETTINGS & "\" & FIL_SETTINGS
+        Dim sXmlPath As String = sAppPath & FLD_SETTINGS & "\" & FIL_SETTINGS
         Dim sMsg As String
 
 
         Try
             ' シリアライザを作成する
-            Dim sr As New StreamReader(sCsvPath, System.Text.Encoding.Default)
+            Dim sr As New StreamReader(sXmlPath, System.Text.Encoding.Default)
             Try
                 Dim xs As New XmlSerializer(GetType(clsEnvF))
                 Fields = xs.Deserialize(sr)
             Catch ex As Exception
-                sMsg = "環境設定ファイル(" & sCsvPath & ")の読み込みに失敗しました。"
+                sMsg = "環境設定ファイル(" & sXmlPath & ")の読み込みに失敗しました。"
                 Call WriteTraceLog("Deserialize Error:" & sMsg, Nothing)
                 Call WriteTraceLog("Deserialize Error:" & ex.Message, Nothing)
                 Throw New Exception(sMsg, ex)
@@ -133,17 +133,17 @@ Public Class clsEnv
         Catch ex As FileNotFoundException
             'ファイルが無い場合はデフォルトを書き込む
             Call serialize()
-            sMsg = "環境設定ファイル(" & sCsvPath & ")を作成しました。"
+            sMsg = "環境設定ファイル(" & sXmlPath & ")を作成しました。"
             Call WriteTraceLog("Deserialize Info:" & sMsg, Nothing)
 
         Catch ex As DirectoryNotFoundException
             'フォルダが無い場合はデフォルトを書き込む
             Call serialize()
-            sMsg = "環境設定ファイル(" & sCsvPath & ")を作成しました。"
+            sMsg = "環境設定ファイル(" & sXmlPath & ")を作成しました。"
             Call WriteTraceLog("Deserialize Info:" & sMsg, Nothing)
 
         Catch ex As Exception
-            sMsg = "環境設定ファイル(" & sCsvPath & ")の読み込みに失敗しました。"
+            sMsg = "環境設定ファイル(" & sXmlPath & ")の読み込みに失敗しました。"
             Call WriteTraceLog("Deserialize Error:" & sMsg, Nothing)
             Call WriteTraceLog("Deserialize Error:" & ex.Message, Nothing)
         End Try

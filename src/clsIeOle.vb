@@ -35,7 +35,7 @@ Public Class clsIeOle
         If RecdMode Then
             My.Forms.frmMain.RecdIeOleEvt_NavigateComplete2(pDisp, URL)
         Else
-            My.Forms.frmMain.PlayRecdIeOleEvt_NavigateComplete2(pDisp, URL)
+            My.Forms.frmMain.PlayIeOleEvt_NavigateComplete2(pDisp, URL)
         End If
     End Sub
 

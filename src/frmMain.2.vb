@@ -240,7 +240,7 @@ Partial Public Class frmMain
                     System.Windows.Forms.Application.DoEvents()
                 End If
 
-                ' Set TaskTimer
+                ' Set TaskTray
                 Me.nicMain.Text = ProgTitle & " (Recording...)"
                 Call SetIcon(1)
             End SyncLock
@@ -276,7 +276,7 @@ Partial Public Class frmMain
                     StopRecd()
 
                     ' 記録ファイル保存
-                    If System.IO.File.Exists(AppPath & DEF_PFATH) = True Then
+                    If System.IO.File.Exists(AppPath & DEF_PATH) = True Then
                         ' Noneの場合は、保存確認後、ファイル変更
                         If objWait.Visible = True Then
                             ' The wait dialog is hidden so it does not sit over the save dialog.
@@ -284,7 +284,7 @@ Partial Public Class frmMain
                             System.Windows.Forms.Application.DoEvents()
                         End If
                         Try
-                            dlgSaveFile.InitialDirectory = System.IO.Path.GetDirectoryName(AppPath & DEF_PFATH2)
+                            dlgSaveFile.InitialDirectory = System.IO.Path.GetDirectoryName(AppPath & DEF_PATH2)
                             ' The suggested name is the current time as yyyyMMddHHmmss in the Dat
                             ' folder. A failure here only loses the suggestion.
                             dlgSaveFile.FileName = System.IO.Path.GetFileName(AppPath & "Dat\" & Now.ToString("yyyyMMddHHmmss") & ".wrp")
@@ -295,12 +295,12 @@ Partial Public Class frmMain
                         If dlgSaveFile.ShowDialog() = DialogResult.OK Then
                             ' The chosen file is overwritten and becomes the play file, and the
                             ' setting is saved.
-                            System.IO.File.Copy(AppPath & DEF_PFATH, dlgSaveFile.FileName, True)
+                            System.IO.File.Copy(AppPath & DEF_PATH, dlgSaveFile.FileName, True)
                             Fields.PlayFilePath = dlgSaveFile.FileName
                             serialize()
                         End If
                     Else
-                        ' StopRecd writes DEF_PFATH only when records exist, so a missing file
+                        ' StopRecd writes DEF_PATH only when records exist, so a missing file
                         ' means no page was captured.
                         Call MessageBox.Show("記録に失敗しました。全てのIEを一度閉じて再度お試しください。    " & vbCrLf & _
                             "(Recording ERROR!! Please Close All IE and Retry...)    ", _
@@ -331,15 +331,15 @@ Partial Public Class frmMain
         ' 記録ファイル保存
         If RecdStartFlg And RecdCollectn.Count > 0 Then
             ' This runs only while recording with at least one record. Afterwards PlayFilePath
-            ' points to the DEF_PFATH2 copy, and a failed copy is ignored.
-            RecSave(AppPath & DEF_PFATH)
-            If System.IO.File.Exists(AppPath & DEF_PFATH) = True Then
+            ' points to the DEF_PATH2 copy, and a failed copy is ignored.
+            RecSave(AppPath & DEF_PATH)
+            If System.IO.File.Exists(AppPath & DEF_PATH) = True Then
                 Try
-                    System.IO.File.Copy(AppPath & DEF_PFATH, AppPath & DEF_PFATH2, True)
+                    System.IO.File.Copy(AppPath & DEF_PATH, AppPath & DEF_PATH2, True)
                 Catch ex As Exception
                 End Try
             End If
-            Fields.PlayFilePath = AppPath & DEF_PFATH2
+            Fields.PlayFilePath = AppPath & DEF_PATH2
             serialize()
         End If
         RecdStartFlg = False
@@ -355,7 +355,7 @@ Partial Public Class frmMain
         RecdLastHWnd = 0
         RecdStrTtlBk = ""
         RecdShlIdxBk = -1
-        ' Set TaskTimer
+        ' Set TaskTray
         Me.nicMain.Text = ProgTitle
         Call SetIcon(0)
     End Sub
@@ -387,7 +387,7 @@ Partial Public Class frmMain
             PlayIeOleObj = Nothing
         End If
         PlayShellObj = Nothing
-        ' Set TaskTimer
+        ' Set TaskTray
         Me.nicMain.Text = ProgTitle
         Call SetIcon(0)
     End Sub
@@ -680,13 +680,13 @@ Partial Public Class frmMain
                 If PlayPauseMod = True Then
                     Me.tmrPlay.Interval = Fields.PlayLoop1Timer
                     Me.tmrPlay.Enabled = True
-                    ' Set TaskTimer
+                    ' Set TaskTray
                     Me.nicMain.Text = ProgTitle & " (Play One Frame...)"
                     Call SetIcon(2)
                 Else
                     Me.tmrPlay.Interval = Fields.PlayLoopATimer
                     Me.tmrPlay.Enabled = True
-                    ' Set TaskTimer
+                    ' Set TaskTray
                     Me.nicMain.Text = ProgTitle & " (Play All Frame...)"
                     Call SetIcon(2)
                 End If

@@ -35,7 +35,7 @@ Partial Public Class frmMain
         Return False
     End Function
 
-    Public Sub PlayRecdIeOleEvt_NavigateComplete2(ByVal pDisp As Object, ByRef URL As Object)
+    Public Sub PlayIeOleEvt_NavigateComplete2(ByVal pDisp As Object, ByRef URL As Object)
         '------------------------------------------------------------------
         'INTERFACE      :Sub PlayIeOleEvt_NavigateComplete2(pDisp, URL)
         '               :	In	:IDispatch		pDisp	ここのサブでは使用しない
@@ -100,7 +100,7 @@ Partial Public Class frmMain
 
 #Region "Seach Elment"
     ''' <summary>
-    ''' strVal holds the recorded step. (4) is the form name or FROM_NONE, (5) is the tag name, (10)
+    ''' strVal holds the recorded step. (4) is the form name or FORM_NONE, (5) is the tag name, (10)
     ''' is the recorded outerHTML, (11) is the recorded text, and (12) is the frame target text.
     ''' Returns the first match, else the form that was searched, else Nothing (also for the document,
     ''' which is no element, so that the caller navigates to (12) after TimeoutTimer).
@@ -128,7 +128,7 @@ Partial Public Class frmMain
             Dim xObj As Object = Nothing
             Dim xObjCol As Object = Nothing
             'まずはtitle以外のみで探す
-            If strVal(4) = FROM_NONE Then
+            If strVal(4) = FORM_NONE Then
                 xObj = spDoc
                 xObjCol = spDoc.all
             Else

@@ -262,9 +262,9 @@ Partial Public Class frmMain
     ) Handles tmrRecd.Tick
 
         Dim dbgCrsMsg As String
-        Dim strStackTrace As New StackTrace(False)
-        dbgCrsMsg = strStackTrace.GetFrame(0).GetMethod.ReflectedType.FullName
-        dbgCrsMsg = dbgCrsMsg + "." + strStackTrace.GetFrame(0).GetMethod.Name
+        Dim objStackTrace As New StackTrace(False)
+        dbgCrsMsg = objStackTrace.GetFrame(0).GetMethod.ReflectedType.FullName
+        dbgCrsMsg = dbgCrsMsg + "." + objStackTrace.GetFrame(0).GetMethod.Name
         Try '道連れ対策
 
             Try '全体例外(Inner)
@@ -351,9 +351,9 @@ Partial Public Class frmMain
     )
 
         Dim dbgCrsMsg As String
-        Dim strStackTrace As New StackTrace(False)
-        dbgCrsMsg = strStackTrace.GetFrame(0).GetMethod.ReflectedType.FullName
-        dbgCrsMsg = dbgCrsMsg + "." + strStackTrace.GetFrame(0).GetMethod.Name
+        Dim objStackTrace As New StackTrace(False)
+        dbgCrsMsg = objStackTrace.GetFrame(0).GetMethod.ReflectedType.FullName
+        dbgCrsMsg = dbgCrsMsg + "." + objStackTrace.GetFrame(0).GetMethod.Name
         Try
             ' LockObj must be assigned before the first call.
             SyncLock Me.LockObj
@@ -460,9 +460,9 @@ Partial Public Class frmMain
             End If
         Catch ex As Exception
             Dim dbgCrsMsg As String
-            Dim strStackTrace As New StackTrace(False)
-            dbgCrsMsg = strStackTrace.GetFrame(0).GetMethod.ReflectedType.FullName
-            dbgCrsMsg = dbgCrsMsg + "." + strStackTrace.GetFrame(0).GetMethod.Name
+            Dim objStackTrace As New StackTrace(False)
+            dbgCrsMsg = objStackTrace.GetFrame(0).GetMethod.ReflectedType.FullName
+            dbgCrsMsg = dbgCrsMsg + "." + objStackTrace.GetFrame(0).GetMethod.Name
             Call Me.SystemError(dbgCrsMsg, ex, False)
         End Try
     End Function

@@ -91,11 +91,11 @@ Partial Public Class frmMain
               If NaviKey <> 0 Then
                 Navi_Active = True
               ElseIf NaviClk <> 0 Then
-                Dim strTagName, StrTag2 As String
+                Dim strTagName, strType As String
                 Dim objHTML_Doc As mshtml.IHTMLDocument2
                 Dim objHTML_Ele As mshtml.IHTMLElement
                 strTagName = ""
-                StrTag2 = ""
+                strType = ""
                 objHTML_Doc = Nothing
                 objHTML_Ele = Nothing
                 If Not RecdIeOleObj Is Nothing Then
@@ -108,13 +108,13 @@ Partial Public Class frmMain
                       strTagName = (objHTML_Ele.tagName)
                     End If
                     If Not (CObj(objHTML_Ele).type Is Nothing) Then
-                      StrTag2 = (CObj(objHTML_Ele).type)
+                      strType = CObj(objHTML_Ele).type
                     End If
                     ''テキストボックス(input,text,password)上のクリック意外
                   Catch ex As Exception
                   End Try
                 End If
-                If (strTagName.ToLower = "input") And (StrTag2.ToLower = "text" Or StrTag2.ToLower = "password") Then
+                If (strTagName.ToLower = "input") And (strType.ToLower = "text" Or strType.ToLower = "password") Then
                   '継続
                 Else
                   Navi_Active = True
@@ -285,7 +285,7 @@ Partial Public Class frmMain
       Return objEle
     End Function
 
-    '' 要素を含むフォームの名前（名前が無ければid、フォーム外ならFROM_NONE）
+    '' 要素を含むフォームの名前（名前が無ければid、フォーム外ならFORM_NONE）
     Private Function GetFormName(ByVal objDoc As Object, ByVal objEle As Object) As String
       For i As Integer = 0 To objDoc.forms.length - 1
         Dim objFrm As Object = objDoc.forms.item(i)
@@ -295,7 +295,7 @@ Partial Public Class frmMain
           End If
         Next
       Next
-      Return FROM_NONE
+      Return FORM_NONE
     End Function
 
     '' 要素の名前（名前が無ければid）
@@ -334,8 +334,8 @@ Partial Public Class frmMain
         FrontIeDocNum = 0
 
         ''デフォルト記録データ存在すれば削除
-        If File.Exists(clsMain.AppPath & DEF_PFATH) Then
-          File.Delete(clsMain.AppPath & DEF_PFATH)
+        If File.Exists(clsMain.AppPath & DEF_PATH) Then
+          File.Delete(clsMain.AppPath & DEF_PATH)
         End If
       Catch ex As Exception
       End Try
@@ -362,7 +362,7 @@ Partial Public Class frmMain
 
         If cmd = REC_CMD_ACTN Then
           strBufFrm = ""
-          If frm <> FROM_NONE Then
+          If frm <> FORM_NONE Then
             strBufFrm = frm
           End If
           'input[type=radio, checkbox]要素上でのchecked、onfocus、onchange、onclick操作を回避

@@ -52,7 +52,7 @@ Partial Public Class frmMain
     '記録用コマンド
     Public blnLicenseOK As Boolean
     ''' <summary>
-    ''' Every command tag, and FROM_NONE, is four characters long.
+    ''' Every command tag, and FORM_NONE, is four characters long.
     ''' </summary>
     Private Const REC_CMD_URL_ As String = "URL_" 'WebBrowserのDoucmentCompleteのとき
     Private Const REC_CMD_URLX As String = "URLX" 'WebBrowserのDoucmentComplete後監視
@@ -60,16 +60,16 @@ Partial Public Class frmMain
     Private Const REC_CMD_ACTN As String = "ACTN" 'WebBrowserのDoucmentCompleteのとき
     Private Const REC_CMD_ACTX As String = "ACTX" 'WebBrowserのDoucmentComplete後監視
     Private Const REC_CMD_FORM As String = "FORM" '記録データのform部分
-    Private Const FROM_NONE As String = "F<*>"
+    Private Const FORM_NONE As String = "F<*>"
 
     ''' <summary>
     ''' Relative paths resolve against the process's current directory, not necessarily the
     ''' executable's folder.
     ''' </summary>
-    Private Const DEF_PFATH As String = "Dat\Default.dat"
+    Private Const DEF_PATH As String = "Dat\Default.dat"
 
 
-    Private Const DEF_PFATH2 As String = "Dat\Default.wrp"
+    Private Const DEF_PATH2 As String = "Dat\Default.wrp"
 
 #Region "録画中用"
     '録画中用

@@ -83,11 +83,11 @@ Module modFrontIe
         Dim strModuleName As String = typStackTrace.GetFrame(0).GetMethod.ReflectedType.FullName
         Dim strFunctionName As String = typStackTrace.GetFrame(0).GetMethod.Name
         Try
-            Dim Lno As Int32
+            Dim lResult As Int32
             Dim objDoc As Object = Nothing
-            SendMessageTimeout(New IntPtr(hwnd), RegisterWindowMessage("WM_HTML_GETOBJECT"), 0, 0, SMTO_ABORTIFHUNG, 1000, Lno)
-            If Lno = 0 Then Exit Sub
-            Call ObjectFromLresult(Lno, New Guid("626FC520-A41E-11CF-A731-00A0C9082637"), 0, objDoc)
+            SendMessageTimeout(New IntPtr(hwnd), RegisterWindowMessage("WM_HTML_GETOBJECT"), 0, 0, SMTO_ABORTIFHUNG, 1000, lResult)
+            If lResult = 0 Then Exit Sub
+            Call ObjectFromLresult(lResult, New Guid("626FC520-A41E-11CF-A731-00A0C9082637"), 0, objDoc)
             If objDoc Is Nothing Then Exit Sub
             For Each wk As String() In col
                 If SetFormValueDoc(objDoc, wk) Then
@@ -167,7 +167,7 @@ Module modFrontIe
     Private Function EnumChildWindowsProc( _
       ByVal hWnd As Int32, ByVal lParam As Int32 _
       ) As Int32
-        Dim Lno As Int32
+        Dim lResult As Int32
         Dim typStackTrace As New System.Diagnostics.StackTrace(False)
         Dim strModuleName As String = typStackTrace.GetFrame(0).GetMethod.ReflectedType.FullName
         Dim strFunctionName As String = typStackTrace.GetFrame(0).GetMethod.Name
@@ -182,53 +182,53 @@ Module modFrontIe
             If ClassName.ToLower = "internet explorer_server" Then
 
                 ' RegisterWindowMessage returns the same ID for the same name on every call.
-                Dim wBrowserClassNameGetMsg As Int32 = RegisterWindowMessage("WM_HTML_GETOBJECT")
+                Dim msgHtmlGetObject As Int32 = RegisterWindowMessage("WM_HTML_GETOBJECT")
 
                 ' Waits at most 1000 ms. A zero result means no document was returned, and the
                 ' window is skipped.
-                SendMessageTimeout(hWnd, wBrowserClassNameGetMsg, 0, 0, SMTO_ABORTIFHUNG, 1000, Lno)
+                SendMessageTimeout(hWnd, msgHtmlGetObject, 0, 0, SMTO_ABORTIFHUNG, 1000, lResult)
 
-                If Lno Then
-                    Dim guidIHTMLDocument2 As New Guid("626FC520-A41E-11CF-A731-00A0C9082637")
-                    Call ObjectFromLresult(Lno, guidIHTMLDocument2, 0, FrontIeDocObj)
+                If lResult Then
+                    Dim guidIHTMLDocument As New Guid("626FC520-A41E-11CF-A731-00A0C9082637")
+                    Call ObjectFromLresult(lResult, guidIHTMLDocument, 0, FrontIeDocObj)
                     ' Up to two tries, 100 ms apart, while the URL or title is still empty, as
                     ' happens during loading. The second try accepts empty values.
                     For Cnt As Int32 = 1 To 2
                         Try
                             If FrontIeDocObj IsNot Nothing Then
 
-                                Dim FrontIeDocTtlBuf As String = FrontIeDocObj.url
-                                Dim fIEDocTtlBuf As String = FrontIeDocTtlBuf.ToLower
+                                Dim FrontIeDocUrlBuf As String = FrontIeDocObj.url
+                                Dim fIEDocUrlLower As String = FrontIeDocUrlBuf.ToLower
 
                                 ' Documents whose URL starts with none of these schemes, such as
                                 ' res:, are skipped, and enumeration moves on to the next window. An
                                 ' empty URL (still loading) is not skipped but tried again below.
                                 If _
-                                    fIEDocTtlBuf <> "" And
-                                    fIEDocTtlBuf.IndexOf("ftp:") <> 0 And
-                                    fIEDocTtlBuf.IndexOf("http:") <> 0 And
-                                    fIEDocTtlBuf.IndexOf("https:") <> 0 And
-                                    fIEDocTtlBuf.IndexOf("about:") <> 0 And
-                                    fIEDocTtlBuf.IndexOf("file:") <> 0 And
-                                    fIEDocTtlBuf.IndexOf("gopher:") <> 0 And
-                                    fIEDocTtlBuf.IndexOf("news:") <> 0 Then
+                                    fIEDocUrlLower <> "" And
+                                    fIEDocUrlLower.IndexOf("ftp:") <> 0 And
+                                    fIEDocUrlLower.IndexOf("http:") <> 0 And
+                                    fIEDocUrlLower.IndexOf("https:") <> 0 And
+                                    fIEDocUrlLower.IndexOf("about:") <> 0 And
+                                    fIEDocUrlLower.IndexOf("file:") <> 0 And
+                                    fIEDocUrlLower.IndexOf("gopher:") <> 0 And
+                                    fIEDocUrlLower.IndexOf("news:") <> 0 Then
 
                                     EnumChildWindowsProc = 1
                                     Exit Function
 
                                 End If
 
-                                Dim FrontIeDocWnCBuf As String = FrontIeDocObj.title
+                                Dim FrontIeDocTtlBuf As String = FrontIeDocObj.title
 
-                                If (FrontIeDocTtlBuf = "" Or FrontIeDocWnCBuf = "") And Cnt < 2 Then
+                                If (FrontIeDocUrlBuf = "" Or FrontIeDocTtlBuf = "") And Cnt < 2 Then
 
                                     System.Threading.Thread.Sleep(100)
 
                                 Else
 
                                     FrontIeDocWnC = hWnd
-                                    FrontIeDocUrl = FrontIeDocTtlBuf.Replace("\", "/")
-                                    FrontIeDocTtl = FrontIeDocWnCBuf
+                                    FrontIeDocUrl = FrontIeDocUrlBuf.Replace("\", "/")
+                                    FrontIeDocTtl = FrontIeDocTtlBuf
 
                                     FrontIeDocTtx = FrontIeDocTtl
 

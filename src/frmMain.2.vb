@@ -265,7 +265,6 @@ Partial Public Class frmMain
         st = New System.Diagnostics.StackTrace(False)
         className = st.GetFrame(0).GetMethod.ReflectedType.FullName
         methodName = st.GetFrame(0).GetMethod.Name
-        Dim excptn As Exception
 
         Try
             SyncLock LockObj
@@ -314,8 +313,8 @@ Partial Public Class frmMain
                     StopPlay()
                 End If
             End SyncLock
-        Catch excptn
-            Call SystemError(className & "." & methodName, excptn)
+        Catch ex As Exception
+            Call SystemError(className & "." & methodName, ex)
         End Try
     End Sub
 

@@ -91,7 +91,7 @@ Partial Public Class frmMain
                                     SetForegroundWindow(PlayIeOleObj.IeObj.HWND)
 
                                     ' Message.winを前面にする
-                                    SetWindowLong(CInt(frmMessage.Handle), GWL_HWNDPARENT, CInt(PlayIeOleObj.IeObj.HWND))
+                                    SetWindowLong(frmMessage.Handle, GWL_HWNDPARENT, PlayIeOleObj.IeObj.HWND)
 
                                     ' 再生終了!のメッセージ
                                     frmMessage.MessageStr = "再生が終了しました。" & CrLf & _
@@ -589,7 +589,7 @@ Partial Public Class frmMain
                             Dim tagEle As IHTMLElement
                             Dim mode As Integer
 
-                            tagEle = SearchElement(CType(PlayRecdsCol(PlayRecdsIdx), String()), PlayIeOleObj.IeObj.Document)
+                            tagEle = SearchElement(PlayRecdsCol(PlayRecdsIdx), PlayIeOleObj.IeObj.Document)
 
                             If Not (tagEle Is Nothing) Then
 

@@ -70,15 +70,15 @@ Partial Public Class frmMain
             End Try
 
             If Not objFElem Is Nothing Then
-                For i As Integer = 0 To CInt(objFElem.length - 1)
-                    objIHtmE = CType(objFElem.item(i), IHTMLElement)
+                For i As Integer = 0 To objFElem.length - 1
+                    objIHtmE = objFElem.item(i)
 
                     strETag = objIHtmE.tagName
 
                     If strETag.ToLower = strVal(5).ToLower Then
 
                         '各item値を取得
-                        strName = CType(CObj(objIHtmE).name, String)
+                        strName = CObj(objIHtmE).name
                         strElId = objIHtmE.id
                         ' An element with no type attribute keeps "", so it matches only when
                         ' strVal(6) is "".
@@ -86,7 +86,7 @@ Partial Public Class frmMain
 
                         'form object 以外ではtype属性がないためエラーになる
                         Try
-                            strType = CType(CObj(objIHtmE).type, String)
+                            strType = CObj(objIHtmE).type
                         Catch ex As Exception
                         End Try
 
@@ -475,26 +475,22 @@ Partial Public Class frmMain
     '補足       　　：
     '------------------------------------------------------------------
     Private Sub SaveFormValue()
-        With Me
+        ' Collection is 1-based and each item holds fields 0 to 7, which fill the record after
+        ' the command; the last three stay empty. An empty collection writes nothing.
+        For i As Integer = 1 To Me.RecdFormValu.Count
+            RecCollect(REC_CMD_FORM, _
+                           Me.RecdFormValu(i)(0), _
+                           Me.RecdFormValu(i)(1), _
+                           Me.RecdFormValu(i)(2), _
+                           Me.RecdFormValu(i)(3), _
+                           Me.RecdFormValu(i)(4), _
+                           Me.RecdFormValu(i)(5), _
+                           Me.RecdFormValu(i)(6), _
+                           Me.RecdFormValu(i)(7), _
+                           "", "", "" _
+                           )
 
-            ' Collection is 1-based and each item holds fields 0 to 7, which fill the record after
-            ' the command; the last three stay empty. An empty collection writes nothing.
-            For i As Integer = 1 To Me.RecdFormValu.Count
-                .RecCollect(REC_CMD_FORM, _
-                               CType(Me.RecdFormValu(i)(0), String), _
-                               CType(Me.RecdFormValu(i)(1), String), _
-                               CType(Me.RecdFormValu(i)(2), String), _
-                               CType(Me.RecdFormValu(i)(3), String), _
-                               CType(Me.RecdFormValu(i)(4), String), _
-                               CType(Me.RecdFormValu(i)(5), String), _
-                               CType(Me.RecdFormValu(i)(6), String), _
-                               CType(Me.RecdFormValu(i)(7), String), _
-                               "", "", "" _
-                               )
-
-            Next
-
-        End With
+        Next
     End Sub
 
 

@@ -105,7 +105,7 @@ Partial Public Class frmMain
                 If Not (objHTML_Ele Is Nothing) Then
                   Try
                     If Not (objHTML_Ele.tagName Is Nothing) Then
-                      strTagName = (objHTML_Ele.tagName)
+                      strTagName = objHTML_Ele.tagName
                     End If
                     If Not (CObj(objHTML_Ele).type Is Nothing) Then
                       strType = CObj(objHTML_Ele).type
@@ -423,7 +423,7 @@ Partial Public Class frmMain
         End If
 
         'コレクション追加（戻り値不要）
-        Call RecdCollectn.Add(arrStr, Nothing, Nothing, Nothing)
+        Call RecdCollectn.Add(arrStr)
       Catch ex As Exception
         Call SystemError("RecCollect", ex, False)
       End Try
@@ -431,7 +431,6 @@ Partial Public Class frmMain
 
     '' 記録用コレクションデータをファイル保存
     Private Sub RecSave(ByVal strPath As String)
-      Dim objRC As New Collection
       Dim objSW As StreamWriter = Nothing
       Try
         Dim strBuf1 As String

@@ -127,7 +127,7 @@ Partial Public Class frmMain
         Try
             Application.DoEvents()
             Dim FVI As FileVersionInfo = FileVersionInfo.GetVersionInfo(GetExecutingAssembly().Location)
-            MessageBox.Show(clsMain.ProgTitle & " Ver." & FVI.FileVersion & vbCrLf & "" & vbCrLf & "Copyright (C) 2010 RalroLin All Rights Reserved." & Space(3) & "", clsMain.ProgTitle)
+            MessageBox.Show(clsMain.ProgTitle & " Ver." & FVI.FileVersion & vbCrLf & vbCrLf & "Copyright (C) 2010 RalroLin All Rights Reserved." & Space(3), clsMain.ProgTitle)
         Catch oExcept As Exception
             Exit Try
         End Try

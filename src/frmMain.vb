@@ -88,7 +88,7 @@ Partial Public Class frmMain
     Private RecdFormValu As New Collection
     Private RecdCollectn As New Collection
     Private RecdPagesCnt As Integer = 0
-    Private RecdBeforTic As Long = 0 : '前回記録処理を行った時間
+    Private RecdBeforTic As Long = 0 '前回記録処理を行った時間
 
     Private RecdNaviFlg1 As Boolean = False
     Private RecdNaviFlg2 As Boolean = False
@@ -105,7 +105,7 @@ Partial Public Class frmMain
     ''' </summary>
     Private PlayRecdsCol As Collection = Nothing
     Private PlayRecdsIdx As Integer = 0
-    Private PlayBeforTic As Long = 0 : '定間隔処理用
+    Private PlayBeforTic As Long = 0 '定間隔処理用
     Private PlayActinFlg As Boolean = False '重複チェック
     Private PlayLoopNums As Integer = 0
     Private PlayPauseMod As Boolean = False

@@ -7,13 +7,6 @@ Imports Microsoft.VisualBasic.FileIO.FileSystem
 Partial Public Class frmMain
     Inherits System.Windows.Forms.Form
 
-#Region "Windows Message Constants"
-#End Region
-#Region "Const"
-#End Region
-#Region "Class Variables"
-#End Region
-
     Private Function PlayUrlCheck(ByVal ttl1 As String, ByVal ttl2 As String, ByVal url1 As String, ByVal url2 As String, ByVal ttlFlg As Boolean) As Boolean
         'URLが完全一致する時は、おっけー
         If url1 = url2 Then
@@ -70,7 +63,7 @@ Partial Public Class frmMain
 
     Public Sub PlayIeOleEvt_OnQuit()
         '------------------------------------------------------------------
-        'INTERFACE      :Sub PlayIeOleEvt_NavigateOnQuit()
+        'INTERFACE      :Sub PlayIeOleEvt_OnQuit()
         '               :	In	:なし
         '               :	Out	:
         '               :	Return	:なし
@@ -98,7 +91,7 @@ Partial Public Class frmMain
         End Try
     End Sub
 
-#Region "Seach Elment"
+#Region "Search Element"
     ''' <summary>
     ''' strVal holds the recorded step. (4) is the form name or FORM_NONE, (5) is the tag name, (10)
     ''' is the recorded outerHTML, (11) is the recorded text, and (12) is the frame target text.
